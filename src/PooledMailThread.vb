@@ -1,0 +1,166 @@
+Option Compare Text
+Option Strict Off
+Option Explicit On 
+
+Public Class PooledMailThread
+	
+	Private mailChecker As MailChecker
+	
+	Private thread As System.Threading.Thread
+	
+	Private mail As SimpleMailReference
+	
+	Private busy As Boolean = False
+	
+	Private alive As Boolean = True
+	
+	' Wenn die Outlook-API (ich konnte bisher nicht herausfinden woran genau) sich aufhängt,
+	' dann lässt sich die Applikation normal nur über das Task-Manager-Programm "TaskKill"
+	' beenden. So ist es möglich die Application ohne Aufwand zu beenden.
+	' Dieser Thread wird allerdings vom Betriebssystem solange offen gehalten, bis die
+	' Applikation vollständig beendet wurde. Aus diesem Grund darf er nur als Hintergrund-Thread
+	' laufen. Sonst bleibt die Application trotz Kill geöffnet.
+	Public Sub New(ByRef mailChecker As MailChecker)
+		
+		Me.mailChecker = mailChecker
+		
+		thread = New System.Threading.Thread(AddressOf waitForMail)
+		thread.IsBackground = True
+		thread.Priority = System.Threading.ThreadPriority.BelowNormal
+		thread.Start()
+		
+	End Sub
+	
+	Private Sub waitForMail()
+		While(alive)
+			If Not mail Is Nothing Then
+				Try
+					checkMail()
+				Catch exc As Exception
+					Connect.logAtSpamato("[PooledMailThread:WaitForMail] " & exc.Message)
+					Connect.logAtSpamato(exc.StackTrace)
+				Finally
+					' These run even when the check throws, so the worker never stays busy and the
+					' checker is woken to hand out the next mail.
+					mail = Nothing
+					setBusy(False)
+					mailChecker.wakeUp()
+				End Try
+			Else
+				Try
+					System.Threading.Thread.Sleep(1000)
+				Catch exc As Exception
+				End Try
+			End If
+		End While
+	End Sub
+	
+	Public Sub checkMail(ByRef mail As SimpleMailReference)
+		' Busy is set before the mail is assigned, so isBusy is already true when the worker picks
+		' it up.
+		setBusy(True)
+		Me.mail = mail
+		' Interrupt wakes the worker from its one-second sleep, so the mail is checked at once
+		' instead of at the next poll.
+		thread.Interrupt()
+	End Sub
+	
+	Private Sub checkMail()
+		Dim stream As System.Net.Sockets.NetworkStream
+		
+		If alive Then
+			Dim client As New System.Net.Sockets.TcpClient
+			Try
+				client.Connect("localhost", 7998)
+				stream = client.GetStream
+				If stream.CanWrite And stream.CanRead Then
+					Dim response As Byte()
+					Dim bytes2read As Integer
+					Dim type As String
+					Dim originalMail As Microsoft.Office.Interop.Outlook.MailItem
+					Dim mapiMail As MapiMail
+					
+					If mail.isFirstCheck Then
+						type = Configuration.MESSAGE_TYPES(0)
+					Else
+						type = Configuration.MESSAGE_TYPES(1)
+					End If
+					
+					originalMail = SimpleMailReference.getOriginalMail(mail)
+					mapiMail = SimpleMailReference.getMapiMail(originalMail)
+					
+					Dim request As Byte() = XMLMessage.CreateXMLMessageAsBytes(type, mapiMail)
+					stream.Write(request, 0, request.Length)
+					mapiMail.Dispose()
+					
+					' ReDim takes the upper bound, so the array holds ReceiveBufferSize + 1 bytes.
+					ReDim response(client.ReceiveBufferSize)
+					bytes2read = stream.Read(response, 0, client.ReceiveBufferSize)
+					
+					Dim answer As XMLMessage = XMLMessage.parseBytes(response, 0, bytes2read)
+					If Configuration.MESSAGE_TYPES(2).Equals(answer.getMessageType) Then
+						Dim folder As Microsoft.Office.Interop.Outlook.MAPIFolder = originalMail.Parent
+						' Only a message that is still unread and still in the folder recorded for
+						' it is moved, so one the user read or moved meanwhile stays put.
+						If (Not originalMail Is Nothing) And originalMail.UnRead = True And mail.getFolderID.Equals(folder.EntryID) AndAlso "spam".Equals(answer.getResult) Then
+							moveOriginal()
+						End If
+					End If
+				End If
+			Catch exc As Exception
+				Connect.logAtSpamato("[PooledMailThread:checkMail] " & exc.Message)
+				Connect.logAtSpamato(exc.StackTrace)
+			Finally
+				If Not stream Is Nothing Then
+					stream.Close()
+				End If
+				If Not client Is Nothing Then
+					client.Close()
+				End If
+			End Try
+		End If
+	End Sub
+	
+	Private Sub moveOriginal()
+		If alive Then
+			Try
+				Dim originalMail As Microsoft.Office.Interop.Outlook.MailItem = SimpleMailReference.getOriginalMail(mail)
+				If originalMail Is Nothing Then
+					Exit Sub
+				End If
+				
+				originalMail.UnRead = False
+				originalMail.Move(Connect.oSpamFolder)
+				
+				Dim movedMail As Microsoft.Office.Interop.Outlook.MailItem
+				Dim i As Integer
+				' The moved copy is found by matching subject, sender and sent time, searching
+				' from the last item, and the first match is marked unread again.
+				For i = Connect.oSpamFolder.Items.Count To 1 Step -1
+					movedMail = Connect.oSpamFolder.Items.Item(i)
+					If ((originalMail.Subject.Equals(movedMail.Subject)) And (originalMail.SenderName.Equals(movedMail.SenderName))) And originalMail.SentOn.Equals(movedMail.SentOn) Then
+						movedMail.UnRead = True
+						Exit For
+					End If
+				Next 
+			Catch exc As Exception
+				Connect.logAtSpamato("[PooledMailThread:moveOriginal] " & exc.Message)
+				Connect.logAtSpamato(exc.StackTrace)
+			End Try
+		End If
+	End Sub
+	
+	Private Sub setBusy(ByVal busy As Boolean)
+		Me.busy = busy
+	End Sub
+	
+	Public Function isBusy()
+		isBusy = busy
+	End Function
+	
+	Public Sub stopThread()
+		' The loop exits after any mail in progress; the interrupt ends a pending sleep.
+		alive = False
+		thread.Interrupt()
+	End Sub
+End Class
