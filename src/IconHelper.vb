@@ -6,13 +6,13 @@ Public Class IconHelper
     End Sub
 
     ''' <summary>
-    ''' Example: for picture name N the result is the program path plus \images\commandbar\N;
-    ''' LoadPicture appends ".bmp" or "_mask.bmp".
+    ''' Example: for picture name N the result is the program path joined with images, commandbar
+    ''' and N; LoadPicture appends ".bmp" or "_mask.bmp".
     ''' </summary>
     Private Shared Function GetFullIconPathWithoutExtension(ByVal buttonIndex As Integer) As String
         Dim fullIconPath As String = _
-              Connect.GetProgrammPath() + "\images\commandbar\" + _
-              Configuration.BUTTON_PICTURE_NAMES(buttonIndex)
+              IO.Path.Combine(Connect.GetProgrammPath(), "images", "commandbar", _
+              Configuration.BUTTON_PICTURE_NAMES(buttonIndex))
         Return fullIconPath
     End Function
 
