@@ -122,11 +122,19 @@ Public Class AddInTests
         Deliver("Subject: Large viagra" & vbLf & vbLf & New String("x"c, CInt(Connect.maxSpamSize)))
         Deliver("Subject: Checked" & vbLf & vbLf & "Hi")
         Assert.Equal("Checked", Answer("ham")("subject").InnerText)
-        Threading.Thread.Sleep(200)
         Dim checkedMail As MailItem = inbox.Items.Cast(Of MailItem).First(Function(m) m.Subject = "Checked")
         checkedMail.Move(spamFolder).Move(inbox)
         Deliver("Subject: Last" & vbLf & vbLf & "Hi")
         Assert.Equal("Last", Answer("ham")("subject").InnerText)
+        Threading.Thread.Sleep(500)
+        Assert.False(server.Pending())
+    End Sub
+
+    <Fact>
+    Public Sub NoMailIsSentAfterShutdown()
+        server.Start()
+        Host.Execute("quit")
+        Deliver("Subject: Late viagra" & vbLf & vbLf & "Hi")
         Threading.Thread.Sleep(500)
         Assert.False(server.Pending())
     End Sub
