@@ -35,6 +35,9 @@ Public Class IconHelper
             button.Mask = MyAxHost.IPictureDisp(imgMask)
         Catch ex As Exception
         End Try
+        ' The pictures hold copies, so the files are released at once.
+        img.Dispose()
+        imgMask.Dispose()
     End Sub
 
     'Um die statische Methode IPictureDisp zu bekommen, 

@@ -312,16 +312,19 @@ Public Class MapiMail
         Dim bufferIn(10000) As Byte
         Dim resultString As String
         resultString = ""
+        Dim bytesIn As New System.IO.MemoryStream
         ' Example: a 25000-byte property arrives as 10000, 10000 and 5000 bytes, and a fourth read
         ' returning 0 ends the loop. A read error also ends it, keeping the text read so far.
         Do
             err = stream.Read(bufferIn, System.UInt32.Parse("10000"), bytesRead)
             If Not (err.Equals(MapiWrapper.SUCCESS_ERROR)) Then Exit Do
             If bytesRead = 0 Or bytesRead = -1 Then Exit Do
-            ' Each chunk is decoded as UTF-8 on its own and appended.
-            resultString += System.Text.Encoding.UTF8.GetString(bufferIn, 0, bytesRead)
+            ' The chunks are joined and decoded as UTF-8 together, so a character whose bytes
+            ' straddle two chunks stays whole.
+            bytesIn.Write(bufferIn, 0, bytesRead)
         Loop Until False
         stream.Dispose()
+        resultString = System.Text.Encoding.UTF8.GetString(bytesIn.ToArray())
         Return resultString
     End Function
 

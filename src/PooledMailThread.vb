@@ -90,14 +90,24 @@ Public Class PooledMailThread
 					mapiMail = SimpleMailReference.getMapiMail(originalMail)
 					
 					Dim request As Byte() = XMLMessage.CreateXMLMessageAsBytes(type, mapiMail)
-					stream.Write(request, 0, request.Length)
 					mapiMail.Dispose()
+					stream.Write(request, 0, request.Length)
 					
 					' ReDim takes the upper bound, so the array holds ReceiveBufferSize + 1 bytes.
 					ReDim response(client.ReceiveBufferSize)
-					bytes2read = stream.Read(response, 0, client.ReceiveBufferSize)
-					
-					Dim answer As XMLMessage = XMLMessage.parseBytes(response, 0, bytes2read)
+					' The answer may come in several reads: reading goes on until what has come parses as a
+					' whole message, or the server closes the connection.
+					Dim received As New System.IO.MemoryStream
+					Dim answer As XMLMessage = Nothing
+					Do
+						bytes2read = stream.Read(response, 0, client.ReceiveBufferSize)
+						received.Write(response, 0, bytes2read)
+						Try
+							answer = XMLMessage.parseBytes(received.GetBuffer(), 0, CInt(received.Length))
+						Catch exc As System.Xml.XmlException
+							If bytes2read = 0 Then Throw
+						End Try
+					Loop While answer Is Nothing
 					If Configuration.MESSAGE_TYPES(2).Equals(answer.getMessageType) Then
 						Dim folder As Microsoft.Office.Interop.Outlook.MAPIFolder = originalMail.Parent
 						' Only a message that is still unread and still in the folder recorded for
@@ -130,6 +140,11 @@ Public Class PooledMailThread
 				End If
 				
 				originalMail.UnRead = False
+				' The source item is no longer valid after the move, so what identifies the copy is read
+				' before it.
+				Dim subject As String = originalMail.Subject
+				Dim senderName As String = originalMail.SenderName
+				Dim sentOn As Date = originalMail.SentOn
 				originalMail.Move(Connect.oSpamFolder)
 				
 				Dim movedMail As Microsoft.Office.Interop.Outlook.MailItem
@@ -138,7 +153,7 @@ Public Class PooledMailThread
 				' from the last item, and the first match is marked unread again.
 				For i = Connect.oSpamFolder.Items.Count To 1 Step -1
 					movedMail = Connect.oSpamFolder.Items.Item(i)
-					If ((originalMail.Subject.Equals(movedMail.Subject)) And (originalMail.SenderName.Equals(movedMail.SenderName))) And originalMail.SentOn.Equals(movedMail.SentOn) Then
+					If ((subject.Equals(movedMail.Subject)) And (senderName.Equals(movedMail.SenderName))) And sentOn.Equals(movedMail.SentOn) Then
 						movedMail.UnRead = True
 						Exit For
 					End If

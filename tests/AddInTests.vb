@@ -52,21 +52,26 @@ Public Class AddInTests
         Return String.Join(",", folder.Items.Cast(Of MailItem).Select(Function(m) m.Subject & If(m.UnRead, "", " (read)")))
     End Function
 
-    ''' <summary>Takes the next request on port 7998, runs beforeAnswer, then answers with the verdict.</summary>
+    ''' <summary>
+    ''' Takes the next request on port 7998, runs beforeAnswer, then answers with the verdict in two
+    ''' pieces, as a reply split into TCP segments arrives.
+    ''' </summary>
     Private Function Answer(ByVal verdict As String, Optional ByVal beforeAnswer As Action = Nothing) As Xml.XmlElement
         Assert.True(Within(AddressOf server.Pending))
         Using client As TcpClient = server.AcceptTcpClient()
             client.ReceiveTimeout = 10000
-            Dim received As String = ""
+            Dim received As New IO.MemoryStream
             Dim buffer(65535) As Byte
-            Do Until received.EndsWith("</message>")
-                received &= Text.Encoding.UTF8.GetString(buffer, 0, client.GetStream().Read(buffer, 0, buffer.Length))
+            Do Until Text.Encoding.UTF8.GetString(received.ToArray()).EndsWith("</message>")
+                received.Write(buffer, 0, client.GetStream().Read(buffer, 0, buffer.Length))
             Loop
             If Not beforeAnswer Is Nothing Then beforeAnswer()
             Dim result() As Byte = Text.Encoding.UTF8.GetBytes("<message type=""result""><result>" & verdict & "</result></message>")
-            client.GetStream().Write(result, 0, result.Length)
+            client.GetStream().Write(result, 0, 20)
+            Threading.Thread.Sleep(200)
+            client.GetStream().Write(result, 20, result.Length - 20)
             Dim request As New Xml.XmlDocument
-            request.LoadXml(received)
+            request.LoadXml(Text.Encoding.UTF8.GetString(received.ToArray()))
             Return request.DocumentElement
         End Using
     End Function
@@ -95,7 +100,8 @@ Public Class AddInTests
     <Fact>
     Public Sub RequestCarriesTheMailAndTheUsersAddress()
         server.Start()
-        Dim body As String = New String("x"c, 40000) & " & <end>"
+        ' The euro sign's three bytes straddle the first and second 10000-byte chunks of the body.
+        Dim body As String = New String("x"c, 9999) & ChrW(&H20AC) & New String("x"c, 30000) & " & <end>"
         Deliver("Subject: Offer <1>" & vbLf & "From: Eve <eve@example.org>" & vbLf & "To: Tester" & vbLf & "Cc: Bob" & vbLf & vbLf & body & vbLf & "Content-Disposition: attachment")
         Dim request As Xml.XmlElement = Answer("ham")
         Assert.Equal("check", request.GetAttribute("type"))
