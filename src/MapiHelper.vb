@@ -76,10 +76,10 @@ Public Class MapiWrapper
             err = mailuser.GetProps(New MAPI33.Tags() {ADR_TYPE, ADR_SMTP}, 0, prop)
             mailuser.Dispose()
             If Not (err.Equals(SUCCESS_ERROR)) Then Return Nothing
-            Dim mailAdress As String = CType(prop(0), MAPI33.MapiTypes.MapiString).Value
-            Dim domain As String = CType(prop(1), MAPI33.MapiTypes.MapiString).Value
+            Dim addressType As String = CType(prop(0), MAPI33.MapiTypes.MapiString).Value
+            Dim address As String = CType(prop(1), MAPI33.MapiTypes.MapiString).Value
             ' Lowercased so later comparisons do not depend on case.
-            Return domain.ToLower()
+            Return address.ToLower()
         Catch e As Exception
             'Kann vorkommen - Outlook 2000 verhält sich ggf mucke, wenn kein Standard-Postfach konfiguriert ist
         End Try
@@ -251,9 +251,9 @@ Public Class MapiMail
     ''' </summary>
     Private Function GetString(ByVal tag As MAPI33.Tags) As String
         Try
-            Dim val2() As MAPI33.MapiTypes.Value = GetProbs(tag)
-            If val2 Is Nothing Then Return Nothing
-            Dim plainBody As String = CType(val2(0), MAPI33.MapiTypes.MapiString).Value
+            Dim val() As MAPI33.MapiTypes.Value = GetProbs(tag)
+            If val Is Nothing Then Return Nothing
+            Dim plainBody As String = CType(val(0), MAPI33.MapiTypes.MapiString).Value
             Return plainBody
         Catch e As Exception
             'Bei zu großen Inhalten muss man einen Stream verwenden

@@ -75,7 +75,7 @@ Public Class PooledMailThread
 				stream = client.GetStream
 				If stream.CanWrite And stream.CanRead Then
 					Dim response As Byte()
-					Dim bytes2read As Integer
+					Dim bytesRead As Integer
 					Dim type As String
 					Dim originalMail As Microsoft.Office.Interop.Outlook.MailItem
 					Dim mapiMail As MapiMail
@@ -100,12 +100,12 @@ Public Class PooledMailThread
 					Dim received As New System.IO.MemoryStream
 					Dim answer As XMLMessage = Nothing
 					Do
-						bytes2read = stream.Read(response, 0, client.ReceiveBufferSize)
-						received.Write(response, 0, bytes2read)
+						bytesRead = stream.Read(response, 0, client.ReceiveBufferSize)
+						received.Write(response, 0, bytesRead)
 						Try
 							answer = XMLMessage.parseBytes(received.GetBuffer(), 0, CInt(received.Length))
 						Catch exc As System.Xml.XmlException
-							If bytes2read = 0 Then Throw
+							If bytesRead = 0 Then Throw
 						End Try
 					Loop While answer Is Nothing
 					If Configuration.MESSAGE_TYPES(2).Equals(answer.getMessageType) Then
