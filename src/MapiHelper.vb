@@ -104,7 +104,7 @@ Public Class MapiMail
     Private Mapi33Mail As MAPI33.IMessage
     Private OrigMailID As String
 
-    Private ReadOnly PR_BODY As MAPI33.Tags = Mapi33Util.MapiUtil.getTagForNr(268435486)
+    Private ReadOnly PR_BODY As MAPI33.Tags = MapiWrapper.GetMapi33Tag("PR_BODY_A")
 
     Public Sub New(ByRef mail As MAPI33.IMessage, ByVal origID As String)
         Mapi33Mail = mail

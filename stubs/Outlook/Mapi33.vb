@@ -209,9 +209,5 @@ Namespace Mapi33Util
         Public Shared Function getMessage(ByVal mail As Microsoft.Office.Interop.Outlook.MailItem, ByVal session As MAPI33.IMAPISession) As MAPI33.IMessage
             Return mail.MAPIOBJECT
         End Function
-
-        Public Shared Function getTagForNr(ByVal nr As Integer) As MAPI33.Tags
-            Return CType(nr, MAPI33.Tags)
-        End Function
     End Class
 End Namespace
