@@ -33,11 +33,9 @@ Public Class MapiWrapper
     ''' again through GetOrigMail.
     ''' </summary>
     Public Function GetMapiMail(ByRef outlookMail As Outlook.MailItem) As MapiMail
-        Dim result As MapiMail = Nothing
         ' Outlook Mail -> Mapi33-Message
         Dim message As MAPI33.IMessage = Mapi33Util.MapiUtil.getMessage(outlookMail, session)
-        result = New MapiMail(message, outlookMail.EntryID)
-        Return result
+        Return New MapiMail(message, outlookMail.EntryID)
 
     End Function
 
@@ -123,28 +121,24 @@ Public Class MapiMail
     End Sub
 
     Public Function GetOrigMail(ByRef mainModule As Connect) As Outlook.MailItem
-        Dim OrigMail As Outlook.MailItem = CType(Connect.oNameSpace.GetItemFromID(OrigMailID), Outlook.MailItem)
-        Return OrigMail
+        Return CType(Connect.oNameSpace.GetItemFromID(OrigMailID), Outlook.MailItem)
     End Function
 
     Public ReadOnly Property ReceivedTime() As Date
         Get
-            Dim Time As Date = GetDate("PR_CREATION_TIME")
-            Return Time
+            Return GetDate("PR_CREATION_TIME")
         End Get
     End Property
 
     Public ReadOnly Property SentOn() As Date
         Get
-            Dim Time As Date = GetDate("PR_CLIENT_SUBMIT_TIME")
-            Return (Time)
+            Return GetDate("PR_CLIENT_SUBMIT_TIME")
         End Get
     End Property
 
     Public ReadOnly Property HeaderLines() As String
         Get
-            Dim header As String = GetString("PR_TRANSPORT_MESSAGE_HEADERS")
-            Return header
+            Return GetString("PR_TRANSPORT_MESSAGE_HEADERS")
         End Get
     End Property
 
@@ -157,28 +151,24 @@ Public Class MapiMail
         If val Is Nothing Then
             Return Nothing
         End If
-        Dim Time As DateTime = CType(val(0), MAPI33.MapiTypes.MapiSysTime).Value
-        Return Time
+        Return CType(val(0), MAPI33.MapiTypes.MapiSysTime).Value
     End Function
 
     Public ReadOnly Property Sender() As String
         Get
-            Dim AbsenderEmailAdresse As String = GetString("PR_SENDER_EMAIL_ADDRESS")
-            Return AbsenderEmailAdresse
+            Return GetString("PR_SENDER_EMAIL_ADDRESS")
         End Get
     End Property
 
     Public ReadOnly Property Receiver() As String
         Get
-            Dim Empfaenger As String = GetString("PR_DISPLAY_TO")
-            Return Empfaenger
+            Return GetString("PR_DISPLAY_TO")
         End Get
     End Property
 
     Public ReadOnly Property CarbonCopy() As String
         Get
-            Dim empfCc As String = GetString("PR_DISPLAY_CC")
-            Return empfCc
+            Return GetString("PR_DISPLAY_CC")
         End Get
     End Property
 
@@ -207,22 +197,19 @@ Public Class MapiMail
             Dim body() As Byte = GetBinary("PR_HTML")
             If body Is Nothing Then Return Nothing
             ' The stored HTML bytes are decoded as UTF-8.
-            Dim stringOutput As String = System.Text.Encoding.UTF8.GetString(body)
-            Return stringOutput
+            Return System.Text.Encoding.UTF8.GetString(body)
         End Get
     End Property
 
     Public ReadOnly Property PlainTextBody() As String
         Get
-            Dim plainBody As String = GetString("PR_BODY_A")
-            Return plainBody
+            Return GetString("PR_BODY_A")
         End Get
     End Property
 
     Public ReadOnly Property Subject() As String
         Get
-            Dim subjectText As String = GetString("PR_SUBJECT")
-            Return subjectText
+            Return GetString("PR_SUBJECT")
         End Get
     End Property
 
@@ -253,12 +240,10 @@ Public Class MapiMail
         Try
             Dim val() As MAPI33.MapiTypes.Value = GetProbs(tag)
             If val Is Nothing Then Return Nothing
-            Dim plainBody As String = CType(val(0), MAPI33.MapiTypes.MapiString).Value
-            Return plainBody
+            Return CType(val(0), MAPI33.MapiTypes.MapiString).Value
         Catch e As Exception
             'Bei zu großen Inhalten muss man einen Stream verwenden
-            Dim plainBody As String = GetStreamedProbAsString(tag)
-            Return plainBody
+            Return GetStreamedProbAsString(tag)
         End Try
     End Function
 
@@ -266,12 +251,10 @@ Public Class MapiMail
         Try
             Dim val() As MAPI33.MapiTypes.Value = GetProbs(tagName)
             If val Is Nothing Then Return Nothing
-            Dim bytes() As Byte = CType(val(0), MAPI33.MapiTypes.MapiBinary).Value
-            Return bytes
+            Return CType(val(0), MAPI33.MapiTypes.MapiBinary).Value
         Catch e As Exception
             'Bei zu großen Inhalten muss man einen Stream verwenden
-            Dim bytes() As Byte = GetStreamedProbAsBinary(tagName)
-            Return bytes
+            Return GetStreamedProbAsBinary(tagName)
         End Try
     End Function
 
@@ -340,8 +323,7 @@ Public Class MapiMail
     Private Function GetStreamedProbAsBinary(ByVal tag As MAPI33.Tags) As Byte()
         Dim resultString As String = GetStreamedProbAsString(tag)
         If resultString Is Nothing Then Return Nothing
-        Dim resultBytes() As Byte = System.Text.Encoding.UTF8.GetBytes(resultString)
-        Return resultBytes
+        Return System.Text.Encoding.UTF8.GetBytes(resultString)
     End Function
 
     Private Function GetStreamedProbAsBinary(ByVal tagName As String) As Byte()
