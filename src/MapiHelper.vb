@@ -283,7 +283,7 @@ Public Class MapiMail
         Dim err As MAPI33.Error
         Dim stream As MAPI33.IStream
         Dim unknownObj As MAPI33.IUnknown
-        err = Mapi33Mail.OpenProperty(tag, MAPI33.IStream.IID, System.UInt32.Parse("0"), 0, unknownObj)
+        err = Mapi33Mail.OpenProperty(tag, MAPI33.IStream.IID, 0, 0, unknownObj)
         If Not (err.Equals(MapiWrapper.SUCCESS_ERROR)) Then
             If Not (unknownObj Is Nothing) Then unknownObj.Dispose()
             Return Nothing
@@ -299,7 +299,7 @@ Public Class MapiMail
         ' Example: a 25000-byte property arrives as 10000, 10000 and 5000 bytes, and a fourth read
         ' returning 0 ends the loop. A read error also ends it, keeping the text read so far.
         Do
-            err = stream.Read(bufferIn, System.UInt32.Parse("10000"), bytesRead)
+            err = stream.Read(bufferIn, 10000, bytesRead)
             If Not (err.Equals(MapiWrapper.SUCCESS_ERROR)) Then Exit Do
             If bytesRead = 0 Or bytesRead = -1 Then Exit Do
             ' The chunks are joined and decoded as UTF-8 together, so a character whose bytes
