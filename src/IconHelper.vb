@@ -10,10 +10,8 @@ Public Class IconHelper
     ''' and N; LoadPicture appends ".bmp" or "_mask.bmp".
     ''' </summary>
     Private Shared Function GetFullIconPathWithoutExtension(ByVal buttonIndex As Integer) As String
-        Dim fullIconPath As String = _
-              IO.Path.Combine(Connect.GetProgrammPath(), "images", "commandbar", _
+        Return IO.Path.Combine(Connect.GetProgrammPath(), "images", "commandbar", _
               Configuration.BUTTON_PICTURE_NAMES(buttonIndex))
-        Return fullIconPath
     End Function
 
     Public Shared Sub LoadPicture(ByRef button As Office.CommandBarButton, ByVal buttonIndex As Integer)
@@ -26,8 +24,6 @@ Public Class IconHelper
         ' that reaches the caller.
         Dim img As Drawing.Image = Drawing.Bitmap.FromFile(image)
         Dim imgMask As Drawing.Image = Drawing.Bitmap.FromFile(image_mask)
-
-        Dim ax As MyAxHost = New MyAxHost
 
         ' A failure setting Picture or Mask is swallowed; a Picture already set stays.
         Try
