@@ -6,7 +6,7 @@ Imports spamato4outlook
 Imports Xunit
 
 ''' <summary>
-''' The add-in's jobs, run as the Outlook stand-in's host loads it; the server on port 7998 is the
+''' What the add-in does, run as the Outlook stand-in's host loads it; the server on port 7998 is the
 ''' Spamato stand-in, or the test itself where it must see or hold up a request.
 ''' </summary>
 Public Class AddInTests
